@@ -7,6 +7,7 @@ Namespace ASP
     <Global.System.Runtime.CompilerServices.CompilerGlobalScope()>
     Public Class emr_diabeticpassport_aspx
         Inherits Global.EMR_DiabeticPassport
+        Implements System.Web.SessionState.IRequiresSessionState
 
         Private Shared __initialized As Boolean
         Private Shared __stringResource As Object
