@@ -9,10 +9,10 @@ run=$root/.run
 port=${PORT:-8080}
 export MONO_IOMAP=all
 
-if ! command -v fastcgi-mono-server4 nginx pg_ctlcluster x86_64-w64-mingw32-windres cpp npm >/dev/null; then
+if ! command -v fastcgi-mono-server4 nginx pg_ctlcluster x86_64-w64-mingw32-windres cpp >/dev/null; then
     apt-get update -q
     DEBIAN_FRONTEND=noninteractive apt-get install -yq mono-complete mono-fastcgi-server4 nginx postgresql \
-        binutils-mingw-w64-x86-64 cpp npm
+        binutils-mingw-w64-x86-64 cpp
 fi
 npm install --no-audit --no-fund --silent
 dotnet build src/App.vbproj -c Release -nologo -v q
