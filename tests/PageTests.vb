@@ -79,6 +79,7 @@ Public Class PageTests
     <Fact>
     Public Sub Job3_And7_BadInputAnswersErrorAndIsLogged()
         ResetDatabase(Visits)
+        File.Delete(LogFile)
         Assert.Equal("Error", SaveDetails("5,T,no visit"))
         Assert.Contains("Method : SaveDetails , Exception: Index was outside the bounds of the array.", File.ReadAllText(LogFile))
         Assert.Equal("Error", CallPageMethod("SaveDoctorSettings", "{""paramData"":{},""docode"":""D1""}"))
@@ -117,6 +118,7 @@ Public Class PageTests
     <Fact>
     Public Sub Job6_NoSignedInHospitalShowsNoPatientData()
         ResetDatabase(Visits)
+        File.Delete(LogFile)
         Using client As New HttpClient With {.BaseAddress = New Uri(BaseUrl)}
             Dim strPage As String = GetPage(client, "pt_no=P1&DoCode=D1")
             Assert.DoesNotContain("tbldiabetic", strPage)
