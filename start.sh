@@ -7,7 +7,6 @@ cd "$(dirname "$0")"
 root=$(pwd)
 run=$root/.run
 port=${PORT:-8080}
-export MONO_IOMAP=all
 
 if ! command -v fastcgi-mono-server4 nginx pg_ctlcluster x86_64-w64-mingw32-windres cpp >/dev/null; then
     apt-get update -q
