@@ -8,7 +8,7 @@ root=$(pwd)
 run=$root/.run
 port=${PORT:-8080}
 
-if ! command -v fastcgi-mono-server4 nginx pg_ctlcluster x86_64-w64-mingw32-windres cpp >/dev/null; then
+if ! which fastcgi-mono-server4 nginx pg_ctlcluster x86_64-w64-mingw32-windres cpp >/dev/null; then
     apt-get update -q
     DEBIAN_FRONTEND=noninteractive apt-get install -yq mono-complete mono-fastcgi-server4 nginx postgresql \
         binutils-mingw-w64-x86-64 cpp
