@@ -201,8 +201,8 @@ Partial Public Class EMR_DiabeticPassport
                             ElseIf drDetails.Item("DPC_VITALFIELD").ToString = "PAIN SCORE" Then
                                 strVitalField = "PAINSCORE"
                             End If
-                            If dtViewvitals.Select(strVitalField & " is not null and VSD_DATE='#" & drOp.Item("VisitDate") & "#'", "").Length > 0 Then
-                                dtVitalCheck = dtViewvitals.Select(strVitalField & " is not null and VSD_DATE='#" & drOp.Item("VisitDate") & "#'", strVitalField & " desc").CopyToDataTable
+                            If dtViewvitals.Select(strVitalField & " is not null and VSD_DATE=#" & objFun.GetDateString(drOp.Item("VisitDate"), "MM/dd/yyyy") & "#", "").Length > 0 Then
+                                dtVitalCheck = dtViewvitals.Select(strVitalField & " is not null and VSD_DATE=#" & objFun.GetDateString(drOp.Item("VisitDate"), "MM/dd/yyyy") & "#", strVitalField & " desc").CopyToDataTable
                                 If strVitalField = "BMI" Then
                                     strDetails.AppendLine("  <td style='text-align:left;'>" & IIf(Val(dtVitalCheck.Rows(0).Item(strVitalField).ToString) = 0, "", dtVitalCheck.Rows(0).Item(strVitalField).ToString) & "</td>")
                                 ElseIf strVitalField = "SBP" Or strVitalField = "DBP" Then
@@ -229,7 +229,7 @@ Partial Public Class EMR_DiabeticPassport
                                     strSavedTxtValue = dtViewSavedDiabetic.Select("VSC_SLNO='" & drOp.Item("VisitSlNo").ToString & "' and DPN_SLNO=" & Val(drDetails.Item("DPN_SLNO").ToString) & "", "")(0).Item("DDC_TEXTVALUE").ToString
                                     intTxtValue = Val(dtViewSavedDiabetic.Select("VSC_SLNO='" & drOp.Item("VisitSlNo").ToString & "' and DPN_SLNO=" & Val(drDetails.Item("DPN_SLNO").ToString) & "", "")(0).Item("DDN_SLNO").ToString)
                                 End If
-                                strDetails.AppendLine("  <td style='text-align:left;'><input type='text' max-length='500' " & strDisable & " value='" & System.Web.HttpUtility.HtmlEncode(strSavedTxtValue) & "' data-ddnslno='" & intTxtValue & "'")
+                                strDetails.AppendLine("  <td style='text-align:left;'><input type='text' maxlength='500' " & strDisable & " value='" & System.Web.HttpUtility.HtmlEncode(strSavedTxtValue) & "' data-ddnslno='" & intTxtValue & "'")
                                 strDetails.AppendLine("   data-slno='" & drDetails.Item("DPN_SLNO").ToString() & "' data-visitslno='" & drOp.Item("VisitSlNo").ToString & "' ")
                                 strDetails.AppendLine(" data-docode='" & drOp.Item("DoCODE").ToString & "' data-type='" & drDetails.Item("DPC_FIELDTYPE").ToString & "' ")
                                 strDetails.AppendLine(" id='txt_" & drDetails.Item("DPN_SLNO").ToString() & "_" & drOp.Item("VisitSlNo").ToString & "' class='txtField' /></td>")
@@ -387,7 +387,7 @@ Partial Public Class EMR_DiabeticPassport
                 strDoctor.AppendLine(" </table>")
                 divDoctor.InnerHtml = strDoctor.ToString
             Else
-                divDetails.InnerHtml = "<div class='cssNoContent'>Diabetic Settings Not Found.</div>"
+                divDoctor.InnerHtml = "<div class='cssNoContent'>Diabetic Settings Not Found.</div>"
             End If
         Catch ex As Exception
             objFun.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod.Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
