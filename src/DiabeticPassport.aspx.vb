@@ -287,7 +287,7 @@ Partial Public Class EMR_DiabeticPassport
         Dim objFun As New GenFunction
         Try
             Dim intVisit As Integer = 0
-            Dim lstDetails As New List(Of DisbeticPassportDetails)
+            Dim lstDetails As New List(Of DiabeticPassportDetails)
             Dim intDisSLNo As Integer = 0
             Dim json As String = paramData("DiabeticDetails").ToString
             Dim arrDetails() As String = json.Split("~"c)
@@ -306,7 +306,7 @@ Partial Public Class EMR_DiabeticPassport
                 End If
 
                 Dim arrRowFields() As String = strRows.Split(",")
-                Dim disDetails As New DisbeticPassportDetails
+                Dim disDetails As New DiabeticPassportDetails
                 disDetails.DPN_SLNO = arrRowFields(0)
                 If arrRowFields(1) = "T" Then
                     disDetails.DDC_TEXTVALUE = arrRowFields(2).Replace("'", "")
@@ -399,7 +399,7 @@ Partial Public Class EMR_DiabeticPassport
         Dim objFun As New GenFunction
         Try
             Dim intVisit As Integer = 0
-            Dim lstDetails As New List(Of DisbeticPassportDetails)
+            Dim lstDetails As New List(Of DiabeticPassportDetails)
             Dim intDisSLNo As Integer = 0
             Dim json As String = paramData("DiabeticDetails").ToString
             Dim arrDetails() As String = json.Split("~"c)
@@ -418,7 +418,7 @@ Partial Public Class EMR_DiabeticPassport
                 End If
 
                 Dim arrRowFields() As String = strRows.Split(",")
-                Dim disDetails As New DisbeticPassportDetails
+                Dim disDetails As New DiabeticPassportDetails
                 disDetails.DO_CODE = arrRowFields(0)
                 lstDetails.Add(disDetails)
             Next

@@ -29,10 +29,10 @@ Public Class DataTests
     Public Sub EntriesAreInsertedThenUpdatedAndAnUnsetDateIsNull()
         ResetDatabase()
         Dim objOPT As New OpConsultBLL
-        Dim lstDetails As New List(Of DisbeticPassportDetails) From {
-            New DisbeticPassportDetails With {.DPN_SLNO = 5, .DDC_TEXTVALUE = "less rice", .VSC_SLNO = "V1", .DO_CODE = "D1", .PT_NO = "P1"},
-            New DisbeticPassportDetails With {.DPN_SLNO = 6, .DDD_DATEVALUE = #3/4/2027#, .VSC_SLNO = "V1", .DO_CODE = "D1", .PT_NO = "P1"},
-            New DisbeticPassportDetails With {.DPN_SLNO = 6, .VSC_SLNO = "V2", .DO_CODE = "D1", .PT_NO = "P1"}}
+        Dim lstDetails As New List(Of DiabeticPassportDetails) From {
+            New DiabeticPassportDetails With {.DPN_SLNO = 5, .DDC_TEXTVALUE = "less rice", .VSC_SLNO = "V1", .DO_CODE = "D1", .PT_NO = "P1"},
+            New DiabeticPassportDetails With {.DPN_SLNO = 6, .DDD_DATEVALUE = #3/4/2027#, .VSC_SLNO = "V1", .DO_CODE = "D1", .PT_NO = "P1"},
+            New DiabeticPassportDetails With {.DPN_SLNO = 6, .VSC_SLNO = "V2", .DO_CODE = "D1", .PT_NO = "P1"}}
         Assert.Equal(True, objOPT.SaveDiabeticPassportDetails(lstDetails, 0))
         Dim dtSaved As DataTable = objOPT.GetDiabeticPassportDetails("V1", "P1")
         Assert.Equal({"6", "5"}, Column(dtSaved, "DPN_SLNO"))
@@ -40,15 +40,15 @@ Public Class DataTests
         Assert.Equal("less rice", dtSaved.Rows(1).Item("DDC_TEXTVALUE"))
         Assert.True(IsDBNull(objOPT.GetDiabeticPassportDetails("V2", "P1").Rows(0).Item("DDD_DATEVALUE")))
 
-        lstDetails = New List(Of DisbeticPassportDetails) From {
-            New DisbeticPassportDetails With {.DPN_SLNO = 5, .DDC_TEXTVALUE = "walks daily", .DDN_SLNO = dtSaved.Rows(1).Item("DDN_SLNO")}}
+        lstDetails = New List(Of DiabeticPassportDetails) From {
+            New DiabeticPassportDetails With {.DPN_SLNO = 5, .DDC_TEXTVALUE = "walks daily", .DDN_SLNO = dtSaved.Rows(1).Item("DDN_SLNO")}}
         Assert.Equal(True, objOPT.SaveDiabeticPassportDetails(lstDetails, 0))
         dtSaved = objOPT.GetDiabeticPassportDetails("", "P1")
         Assert.Equal(3, dtSaved.Rows.Count)
         Assert.Equal("walks daily", dtSaved.Select("DPN_SLNO = 5")(0).Item("DDC_TEXTVALUE"))
 
         ' One entry that the store refuses leaves the others of the save unwritten, and its message is the answer.
-        lstDetails.Add(New DisbeticPassportDetails With {.DPN_SLNO = 99, .VSC_SLNO = "V1", .DO_CODE = "D1", .PT_NO = "P1"})
+        lstDetails.Add(New DiabeticPassportDetails With {.DPN_SLNO = 99, .VSC_SLNO = "V1", .DO_CODE = "D1", .PT_NO = "P1"})
         lstDetails(0).DDC_TEXTVALUE = "never stored"
         Assert.Contains("dp_details_dpn_slno_fkey", CStr(objOPT.SaveDiabeticPassportDetails(lstDetails, 0)))
         Assert.Equal("walks daily", objOPT.GetDiabeticPassportDetails("V1", "P1").Select("DPN_SLNO = 5")(0).Item("DDC_TEXTVALUE"))
@@ -58,7 +58,7 @@ Public Class DataTests
     Public Sub DoctorSelectionIsReplaced()
         ResetDatabase("INSERT INTO dp_doctor VALUES ('D1', 'D1'), ('D1', 'D3'), ('D2', 'D1')")
         Dim objSettings As New SettingsBLL
-        Dim lstDoctors As New List(Of DisbeticPassportDetails) From {New DisbeticPassportDetails With {.DO_CODE = "D2"}}
+        Dim lstDoctors As New List(Of DiabeticPassportDetails) From {New DiabeticPassportDetails With {.DO_CODE = "D2"}}
         Assert.Equal(True, objSettings.SaveDiabeticPassportDoctor(lstDoctors, "D1"))
         Assert.Equal({"D2"}, Column(objSettings.GetDiabeticPassportDoctorSettings("D1"), "DO_CODE"))
         Assert.Equal({"D1"}, Column(objSettings.GetDiabeticPassportDoctorSettings("D2"), "DO_CODE"))

@@ -32,9 +32,9 @@ Namespace Cylaza.Mediware.CAS.Core
         ''' Inserts the entries whose DDN_SLNO is 0 and updates the others, in one transaction.
         ''' Each entry names its own visit, so intVisit is not needed here.
         ''' </summary>
-        Public Function SaveDiabeticPassportDetails(lstDetails As List(Of DisbeticPassportDetails), intVisit As Integer) As Object
+        Public Function SaveDiabeticPassportDetails(lstDetails As List(Of DiabeticPassportDetails), intVisit As Integer) As Object
             Dim lstCommands As New List(Of NpgsqlCommand)
-            For Each objDetails As DisbeticPassportDetails In lstDetails
+            For Each objDetails As DiabeticPassportDetails In lstDetails
                 Dim cmd As NpgsqlCommand
                 If objDetails.DDN_SLNO = 0 Then
                     cmd = New NpgsqlCommand("INSERT INTO dp_details (dpn_slno, vsc_slno, do_code, pt_no, ddc_textvalue, ddd_datevalue) " &

@@ -17,12 +17,12 @@ Namespace Cylaza.Mediware.CAS.Core
         End Function
 
         ''' <summary>Replaces the doctors that strDoCode selected by those of lstDetails.</summary>
-        Public Function SaveDiabeticPassportDoctor(lstDetails As List(Of DisbeticPassportDetails), strDoCode As String) As Object
+        Public Function SaveDiabeticPassportDoctor(lstDetails As List(Of DiabeticPassportDetails), strDoCode As String) As Object
             Dim lstCommands As New List(Of NpgsqlCommand)
             Dim cmd As New NpgsqlCommand("DELETE FROM dp_doctor WHERE ddr_docode = @docode")
             cmd.Parameters.AddWithValue("docode", strDoCode)
             lstCommands.Add(cmd)
-            For Each objDetails As DisbeticPassportDetails In lstDetails
+            For Each objDetails As DiabeticPassportDetails In lstDetails
                 cmd = New NpgsqlCommand("INSERT INTO dp_doctor (ddr_docode, do_code) VALUES (@docode, @selected)")
                 cmd.Parameters.AddWithValue("docode", strDoCode)
                 cmd.Parameters.AddWithValue("selected", objDetails.DO_CODE)

@@ -5,7 +5,7 @@ Namespace Cylaza.Mediware.CAS.Domain
     ''' SettingsBLL / OpConsultBLL store it. DDN_SLNO 0 is a new entry; an unset DDD_DATEVALUE
     ''' (Date.MinValue) is stored as null.
     ''' </summary>
-    Public Class DisbeticPassportDetails
+    Public Class DiabeticPassportDetails
         Public Property DPN_SLNO As Integer
         Public Property DDC_TEXTVALUE As String
         Public Property DDD_DATEVALUE As Date
