@@ -96,21 +96,13 @@ Namespace ASP
         <DebuggerNonUserCode()>
         Private Function __BuildControl__control2() As HtmlHead
             Dim pageHead As New HtmlHead("head")
-            Dim meta As HtmlMeta = __BuildControl__control3()
-            Dim pageTitle As HtmlTitle
-            Dim link1, link2, link3, link4 As HtmlLink
             Dim parser As IParserAccessor = pageHead
-            parser.AddParsedSubObject(meta)
-            pageTitle = __BuildControl__control4()
-            parser.AddParsedSubObject(pageTitle)
-            link1 = __BuildControl__control5()
-            parser.AddParsedSubObject(link1)
-            link2 = __BuildControl__control6()
-            parser.AddParsedSubObject(link2)
-            link3 = __BuildControl__control7()
-            parser.AddParsedSubObject(link3)
-            link4 = __BuildControl__control8()
-            parser.AddParsedSubObject(link4)
+            parser.AddParsedSubObject(__BuildControl__control3())
+            parser.AddParsedSubObject(__BuildControl__control4())
+            parser.AddParsedSubObject(__BuildControl__control5())
+            parser.AddParsedSubObject(__BuildControl__control6())
+            parser.AddParsedSubObject(__BuildControl__control7())
+            parser.AddParsedSubObject(__BuildControl__control8())
             pageHead.SetRenderMethodDelegate(New RenderMethod(AddressOf __Render__control2))
             Return pageHead
         End Function
@@ -196,11 +188,9 @@ Namespace ASP
 
         <DebuggerNonUserCode()>
         Private Sub __BuildControl__control10(ByVal __ctrl As Control)
-            Dim detailsDiv As HtmlGenericControl
             Dim parser As IParserAccessor = __ctrl
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "        "))
-            detailsDiv = __BuildControldivDetails()
-            parser.AddParsedSubObject(detailsDiv)
+            parser.AddParsedSubObject(__BuildControldivDetails())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "         "))
         End Sub
 
@@ -217,8 +207,7 @@ Namespace ASP
 
         <DebuggerNonUserCode()>
         Private Sub __BuildControl__control11(ByVal __ctrl As UpdatePanelTriggerCollection)
-            Dim trigger As AsyncPostBackTrigger = __BuildControl__control12()
-            __ctrl.Add(trigger)
+            __ctrl.Add(__BuildControl__control12())
         End Sub
 
         <DebuggerNonUserCode()>
@@ -274,33 +263,21 @@ Namespace ASP
             Dim pageForm As New HtmlForm()
             form1 = pageForm
             pageForm.ID = "form1"
-            Dim manager As ScriptManager
-            Dim progress As UpdateProgress
-            Dim panel As UpdatePanel
-            Dim doctorDiv As HtmlGenericControl
-            Dim saveButton As HtmlButton
-            Dim loadButton As HtmlInputButton
             Dim parser As IParserAccessor = pageForm
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    "))
-            manager = __BuildControlScriptManager1()
-            parser.AddParsedSubObject(manager)
+            parser.AddParsedSubObject(__BuildControlScriptManager1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    "))
-            progress = __BuildControlupdateProgress1()
-            parser.AddParsedSubObject(progress)
+            parser.AddParsedSubObject(__BuildControlupdateProgress1())
             ' This literal continues the same resource right after the head slices:
             ' 9084+1579=10663, and 10663+334=10997 is where the next form literal starts.
             parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(10663, 334, True))
-            panel = __BuildControlupdPanel1()
-            parser.AddParsedSubObject(panel)
+            parser.AddParsedSubObject(__BuildControlupdPanel1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "    </div>" & vbCrLf & "    "))
-            doctorDiv = __BuildControldivDoctor()
-            parser.AddParsedSubObject(doctorDiv)
+            parser.AddParsedSubObject(__BuildControldivDoctor())
             parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(10997, 381, True))
-            saveButton = __BuildControlbtSave()
-            parser.AddParsedSubObject(saveButton)
+            parser.AddParsedSubObject(__BuildControlbtSave())
             parser.AddParsedSubObject(New LiteralControl("  " & vbCrLf & "            "))
-            loadButton = __BuildControlbtnLoad()
-            parser.AddParsedSubObject(loadButton)
+            parser.AddParsedSubObject(__BuildControlbtnLoad())
             parser.AddParsedSubObject(New LiteralControl("      " & vbCrLf & "    </div>" & vbCrLf & "    "))
             Return pageForm
         End Function
@@ -308,15 +285,11 @@ Namespace ASP
         <DebuggerNonUserCode()>
         Private Sub __BuildControlTree(ByVal __ctrl As emr_diabeticpassport_aspx)
             Me.InitializeCulture()
-            Dim pageHead As HtmlHead
-            Dim pageForm As HtmlForm
             Dim parser As IParserAccessor = __ctrl
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & vbCrLf & "<!DOCTYPE html>" & vbCrLf & "<html>" & vbCrLf))
-            pageHead = __BuildControl__control2()
-            parser.AddParsedSubObject(pageHead)
+            parser.AddParsedSubObject(__BuildControl__control2())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
-            pageForm = __BuildControlform1()
-            parser.AddParsedSubObject(pageForm)
+            parser.AddParsedSubObject(__BuildControlform1())
             parser.AddParsedSubObject(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf))
         End Sub
 
